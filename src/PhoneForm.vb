@@ -94,9 +94,9 @@ Public Class PhoneForm
             AddHandler softPhone.IncomingCall, AddressOf softPhone_IncommingCall
 
             ' Checking user input for swisscom proxy server.
-            If checkSwisscom.Checked = True Then
+            If mySwisscomProxy = True Then
                 phoneLine = softPhone.CreatePhoneLine(New SIPAccount(True, "FoodDelivery.NET-VOIP", myUserName, myRegisterName, myUserPwd, myDomainName, Convert.ToInt32(myPortName), myProxyNameSwisscom))
-            ElseIf checkUPC.Checked = True Then
+            ElseIf myUPCProxy = True Then
                 phoneLine = softPhone.CreatePhoneLine(New SIPAccount(True, "FoodDelivery.NET-VOIP", myUserName, myRegisterName, myUserPwd, myDomainName, Convert.ToInt32(myPortName), myProxyNameUPC))
             Else
                 phoneLine = softPhone.CreatePhoneLine(New SIPAccount(True, "FoodDelivery.NET-VOIP", myUserName, myRegisterName, myUserPwd, myDomainName, Convert.ToInt32(myPortName)))
@@ -213,6 +213,7 @@ Public Class PhoneForm
             End If
         Catch ex As Exception
             'If the settings cannot be read, reset fields to the test account.
+            FileClose()
             txtUserName.Text = "test"
             txtRegisterName.Text = "test"
             txtRegisterPwd.Text = "test"
