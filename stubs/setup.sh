@@ -11,11 +11,12 @@ fi
 # addresses of their own.
 grep -q www.license-server.example /etc/hosts || printf '%s\n' "127.0.0.1 www.license-server.example sip.netvoip.ch" \
   "127.0.0.2 fs1.ims.swisscom.ch" "127.0.0.3 b2bsip001.upc-cablecom.ch" >> /etc/hosts
-# A self-signed certificate for the licence server, which this machine (and Mono) trusts.
-cert=stubs/LicenseServer/cert
+# A self-signed certificate for the licence server, made once a machine, which it (and Mono) trusts. Mono
+# finds a trusted certificate by its subject, so each is made with a subject of its own.
+cert=/var/lib/license-server-stub
 if [ ! -f $cert/server.pfx ]; then
   mkdir -p $cert
-  openssl req -x509 -newkey rsa:2048 -nodes -days 3650 -subj /CN=www.license-server.example \
+  openssl req -x509 -newkey rsa:2048 -nodes -days 3650 -subj "/CN=www.license-server.example/O=Stand-in $(date +%s)" \
     -addext subjectAltName=DNS:www.license-server.example -keyout $cert/server.key -out $cert/server.crt 2>/dev/null
   openssl pkcs12 -export -legacy -in $cert/server.crt -inkey $cert/server.key -out $cert/server.pfx -passout pass:stub
   cp $cert/server.crt /usr/local/share/ca-certificates/license-server-stub.crt
