@@ -169,14 +169,13 @@ Namespace Ozeki.VoIP
             calls.TryGetValue(callId, phoneCall)
             Select Case request.Method
                 Case "INVITE"
-                    If phoneCall IsNot Nothing Then ' a retransmission
-                        Send(request.Reply(180, "Ringing", phoneCall.Tag), source)
-                        Return
+                    Dim retransmission = phoneCall IsNot Nothing
+                    If Not retransmission Then
+                        phoneCall = New PhoneCall(request, source)
+                        calls(callId) = phoneCall
                     End If
-                    phoneCall = New PhoneCall(request, source)
-                    calls(callId) = phoneCall
                     Send(request.Reply(180, "Ringing", phoneCall.Tag), source)
-                    RaiseEvent IncomingCall(Me, New VoIPEventArgs(Of IPhoneCall)(phoneCall))
+                    If Not retransmission Then RaiseEvent IncomingCall(Me, New VoIPEventArgs(Of IPhoneCall)(phoneCall))
                 Case "CANCEL", "BYE"
                     If phoneCall Is Nothing Then
                         Send(request.Reply(481, "Call/Transaction Does Not Exist", SipMessage.NewTag()), source)
