@@ -264,8 +264,9 @@ Namespace Ozeki.VoIP
             Dim param = Function(name As String) Regex.Match(header, "\b" & name & "=""?([^"",]*)", RegexOptions.IgnoreCase).Groups(1).Value
             Dim uri = "sip:" & account.DomainServerHost
             Dim ha1 = Md5(account.RegisterName & ":" & param("realm") & ":" & account.RegisterPassword)
-            Dim nonce = param("nonce") & If(param("qop").Contains("auth"), ":00000001:" & tag & ":auth", "")
-            Dim qop = If(param("qop").Contains("auth"), ", qop=auth, nc=00000001, cnonce=""" & tag & """", "")
+            Dim qopAuth = param("qop").Contains("auth")
+            Dim nonce = param("nonce") & If(qopAuth, ":00000001:" & tag & ":auth", "")
+            Dim qop = If(qopAuth, ", qop=auth, nc=00000001, cnonce=""" & tag & """", "")
             Dim opaque = If(param("opaque") = "", "", ", opaque=""" & param("opaque") & """")
             Return If(proxy, "Proxy-Authorization", "Authorization") & ": Digest username=""" & account.RegisterName &
                 """, realm=""" & param("realm") & """, nonce=""" & param("nonce") & """, uri=""" & uri &
