@@ -89,6 +89,16 @@ Public Class PhoneForm
     Private Sub InitializeSoftPhone()
         Try
             LicenseManager.Instance.SetLicense("<ozeki-license-id>", "<ozeki-license-key>")
+            ' Release the line and softphone made before, so that they take no more calls and free their port.
+            If phoneLine IsNot Nothing Then
+                RemoveHandler CType(phoneLine, ISIPClient).RegistrationStateChanged, AddressOf phoneLine_PhoneLineInformation
+                softPhone.UnregisterPhoneLine(phoneLine)
+                phoneLine = Nothing
+            End If
+            If softPhone IsNot Nothing Then
+                RemoveHandler softPhone.IncomingCall, AddressOf softPhone_IncommingCall
+                softPhone.Close()
+            End If
             Dim localIp = SoftPhoneFactory.GetLocalIP()
             softPhone = SoftPhoneFactory.CreateSoftPhone(localIp, 5000, 10000)
             AddHandler softPhone.IncomingCall, AddressOf softPhone_IncommingCall
@@ -316,6 +326,7 @@ Public Class PhoneForm
             oCmd.Parameters.AddWithValue("@lngDatum", DateTime.Now.ToOADate)
             oCmd.Parameters.AddWithValue("@Zeit", DateTime.Now.ToString("HH:mm:ss"))
             oCmd.ExecuteNonQuery()
+            Conn.Close()
             Beep()
             lblNummerInDB.Text = "Die Nummer wurde in die Anruferliste übertragen."
         Else

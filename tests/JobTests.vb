@@ -1,6 +1,7 @@
 ' One test a job of the program (shared/JOBS.md), through PhoneForm as the program runs it, with the
 ' licence server's stand-in running and the SIP peer played on loopback by Peer.
 Imports System.IO
+Imports System.Text.RegularExpressions
 Imports Xunit
 
 Public Class JobTests
@@ -48,16 +49,19 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub Job3_SaveWritesTheSettingsAndRegistersWithThem()
-        Using peer As New Peer("127.0.0.1", 5071), phone As New Phone(Settings(5071))
-            peer.Register("0441112233", "secret")
+    Public Sub Job3_SaveWritesTheSettingsAndRegistersWithThem_EndingTheOldRegistration()
+        Using peer As New Peer("127.0.0.1", 5071), newPeer As New Peer("127.0.0.1", 5077), phone As New Phone(Settings(5071))
+            Dim contact = Function(request As String) Regex.Match(request, "^Contact: .*$", RegexOptions.Multiline).Value
+            Dim registered = contact(peer.Register("0441112233", "secret"))
             phone.SetText("txtUserName", "0449998877")
             phone.SetText("txtRegisterName", "0449998877")
             phone.SetText("txtRegisterPwd", "neu")
+            phone.SetText("txtPortName", "5077")
             phone.Raise("cmdSave", "OnClick")
-            Assert.Contains("<sip:0449998877@127.0.0.1>", peer.Register("0449998877", "neu"))
+            Assert.Contains("<sip:0449998877@127.0.0.1>", newPeer.Register("0449998877", "neu"))
+            Assert.Equal(registered, contact(peer.Register("0441112233", "secret", expires:=0)))
             Assert.Equal(Success, phone.WaitFor("labelCallStateInfo", Success))
-            Assert.Equal(Settings(5071, "0449998877", "neu"), File.ReadAllLines(Path.Combine(phone.Folder, "FD_NET_VOIP_Settings_3.txt")))
+            Assert.Equal(Settings(5077, "0449998877", "neu"), File.ReadAllLines(Path.Combine(phone.Folder, "FD_NET_VOIP_Settings_3.txt")))
         End Using
     End Sub
 

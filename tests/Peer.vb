@@ -18,8 +18,8 @@ Public Class Peer
     End Sub
 
     ' Answers REGISTERs as a registrar: a challenge, then 200 where the digest fits the name and password,
-    ' else 403. Returns the REGISTER that it answered so.
-    Public Function Register(name As String, password As String) As String
+    ' else 403. Returns the first REGISTER that it answered so with the Expires given.
+    Public Function Register(name As String, password As String, Optional expires As Integer = 3600) As String
         Do
             Dim request = Receive()
             Dim authorization = Regex.Match(request, "^Authorization: (.*)$", RegexOptions.Multiline).Groups(1).Value
@@ -29,7 +29,7 @@ Public Class Peer
                 Dim param = Function(key As String) Regex.Match(authorization, " " & key & "=""([^""]*)""").Groups(1).Value
                 Dim fits = param("response") = Md5(Md5(name & ":loopback:" & password) & ":" & callId & ":" & Md5("REGISTER:" & param("uri")))
                 Reply(request, If(fits, "200 OK", "403 Forbidden"))
-                Return request
+                If request.Contains("Expires: " & expires & vbCrLf) Then Return request
             End If
         Loop
     End Function

@@ -18,6 +18,10 @@ Namespace JetOleDb
         Public Sub Open()
             Sqlite.Open()
         End Sub
+
+        Public Sub Close()
+            Sqlite.Close()
+        End Sub
     End Class
 
     Public Class OleDbCommand
@@ -41,9 +45,11 @@ Namespace JetOleDb
             End Get
         End Property
 
+        ' Then lets go of its SQLite statements, which would keep the file open past the connection's Close.
         Public Function ExecuteNonQuery() As Integer
             command.Connection = Connection.Sqlite
-            Return command.ExecuteNonQuery()
+            ExecuteNonQuery = command.ExecuteNonQuery()
+            command.Connection = Nothing
         End Function
     End Class
 End Namespace

@@ -1,6 +1,6 @@
 ' Stand-in for the commercial SIP SDK's namespace Ozeki.VoIP, written from the calls in src/PhoneForm.vb:
-' a small SIP user agent over UDP. It registers a line (answering a digest challenge) and rings for
-' incoming calls until the caller cancels or hangs up; it carries no media and answers no call.
+' a small SIP user agent over UDP. It registers and unregisters a line (answering a digest challenge) and
+' rings for incoming calls until the caller cancels or hangs up; it carries no media and answers no call.
 Imports System.Collections.Concurrent
 Imports System.Net
 Imports System.Net.NetworkInformation
@@ -9,6 +9,7 @@ Imports System.Security.Cryptography
 Imports System.Text
 Imports System.Text.RegularExpressions
 Imports System.Threading
+Imports System.Threading.Tasks
 Imports Ozeki.Common
 
 Namespace Ozeki.VoIP
@@ -74,6 +75,8 @@ Namespace Ozeki.VoIP
         Event IncomingCall As EventHandler(Of VoIPEventArgs(Of IPhoneCall))
         Function CreatePhoneLine(account As SIPAccount) As IPhoneLine
         Sub RegisterPhoneLine(line As IPhoneLine)
+        Sub UnregisterPhoneLine(line As IPhoneLine)
+        Sub Close()
     End Interface
 
     Public Interface IPhoneLine
@@ -121,6 +124,9 @@ Namespace Ozeki.VoIP
         Friend ReadOnly Contact As String
         Private ReadOnly lines As New ConcurrentDictionary(Of String, PhoneLine)
         Private ReadOnly calls As New Dictionary(Of String, PhoneCall)
+        ' Registering, unregistering and closing run one after another, off the caller's thread.
+        Private work As Task = Task.CompletedTask
+        Private closed As Boolean
 
         Public Event IncomingCall As EventHandler(Of VoIPEventArgs(Of IPhoneCall)) Implements ISoftPhone.IncomingCall
 
@@ -137,7 +143,19 @@ Namespace Ozeki.VoIP
         End Function
 
         Public Sub RegisterPhoneLine(line As IPhoneLine) Implements ISoftPhone.RegisterPhoneLine
-            ThreadPool.QueueUserWorkItem(Sub(state) DirectCast(line, PhoneLine).Register())
+            work = work.ContinueWith(Sub(done) DirectCast(line, PhoneLine).Register(3600))
+        End Sub
+
+        Public Sub UnregisterPhoneLine(line As IPhoneLine) Implements ISoftPhone.UnregisterPhoneLine
+            work = work.ContinueWith(Sub(done) DirectCast(line, PhoneLine).Register(0))
+        End Sub
+
+        ' Frees the UDP port once what was queued before is done; the receiving thread then ends.
+        Public Sub Close() Implements ISoftPhone.Close
+            work = work.ContinueWith(Sub(done)
+                                         closed = True
+                                         socket.Close()
+                                     End Sub)
         End Sub
 
         Friend Sub Send(message As String, target As IPEndPoint)
@@ -151,6 +169,8 @@ Namespace Ozeki.VoIP
                 Dim message As SipMessage
                 Try
                     message = New SipMessage(Encoding.UTF8.GetString(socket.Receive(source)))
+                Catch ex As Exception When closed
+                    Return
                 Catch ex As SocketException ' an ICMP "port unreachable" for an earlier send
                     Continue Do
                 End Try
@@ -213,15 +233,16 @@ Namespace Ozeki.VoIP
             If response.StatusCode >= 200 Then responses.Add(response)
         End Sub
 
-        ' REGISTER to the outbound proxy where there is one, else to the domain, at the account's port.
-        Friend Sub Register()
+        ' REGISTER to the outbound proxy where there is one, else to the domain, at the account's port;
+        ' with expires 0 it ends the registration, and raises no event.
+        Friend Sub Register(expires As Integer)
             Dim state = RegState.RegistrationFailed
             Try
                 Dim host = If(String.IsNullOrEmpty(account.OutboundProxy), account.DomainServerHost, account.OutboundProxy)
                 Dim target As New IPEndPoint(Dns.GetHostAddresses(host).First(Function(a) a.AddressFamily = AddressFamily.InterNetwork), account.DomainServerPort)
                 Dim authorization = ""
                 Do
-                    Dim response = Transaction(target, authorization)
+                    Dim response = Transaction(target, authorization, expires)
                     If response Is Nothing Then Exit Do
                     If response.StatusCode = 200 Then state = RegState.RegistrationSucceeded
                     If authorization <> "" OrElse (response.StatusCode <> 401 AndAlso response.StatusCode <> 407) Then Exit Do
@@ -229,11 +250,11 @@ Namespace Ozeki.VoIP
                 Loop
             Catch ex As SocketException ' the host can't be resolved
             End Try
-            RaiseEvent RegistrationStateChanged(Me, New RegistrationStateChangedArgs(state))
+            If expires > 0 Then RaiseEvent RegistrationStateChanged(Me, New RegistrationStateChangedArgs(state))
         End Sub
 
         ' Sends the request up to four times, a second apart, and returns its final response, or Nothing.
-        Private Function Transaction(target As IPEndPoint, authorization As String) As SipMessage
+        Private Function Transaction(target As IPEndPoint, authorization As String, expires As Integer) As SipMessage
             cseq += 1
             Dim aor = "sip:" & account.UserName & "@" & account.DomainServerHost
             Dim request = String.Join(vbCrLf, {
@@ -245,7 +266,7 @@ Namespace Ozeki.VoIP
                 "Call-ID: " & CallId,
                 "CSeq: " & cseq & " REGISTER",
                 "Contact: <sip:" & account.UserName & "@" & phone.Contact & ">",
-                "Expires: 3600",
+                "Expires: " & expires,
                 authorization & "Content-Length: 0", "", ""})
             Dim response As SipMessage = Nothing
             For attempt = 1 To 4
