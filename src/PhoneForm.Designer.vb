@@ -38,7 +38,7 @@ Partial Class PhoneForm
         Me.txtPortName = New System.Windows.Forms.TextBox()
         Me.Label5 = New System.Windows.Forms.Label()
         Me.cmdSave = New System.Windows.Forms.Button()
-        Me.cmdText = New System.Windows.Forms.Button()
+        Me.cmdTest = New System.Windows.Forms.Button()
         Me.checkSwisscom = New System.Windows.Forms.CheckBox()
         Me.Button1 = New System.Windows.Forms.Button()
         Me.lblLicenseMsg = New System.Windows.Forms.Label()
@@ -182,14 +182,14 @@ Partial Class PhoneForm
         Me.cmdSave.Text = "Anmeldung Speichern"
         Me.cmdSave.UseVisualStyleBackColor = True
         '
-        'cmdText
+        'cmdTest
         '
-        Me.cmdText.Location = New System.Drawing.Point(12, 350)
-        Me.cmdText.Name = "cmdText"
-        Me.cmdText.Size = New System.Drawing.Size(75, 23)
-        Me.cmdText.TabIndex = 34
-        Me.cmdText.Text = "Test"
-        Me.cmdText.UseVisualStyleBackColor = True
+        Me.cmdTest.Location = New System.Drawing.Point(12, 350)
+        Me.cmdTest.Name = "cmdTest"
+        Me.cmdTest.Size = New System.Drawing.Size(75, 23)
+        Me.cmdTest.TabIndex = 34
+        Me.cmdTest.Text = "Test"
+        Me.cmdTest.UseVisualStyleBackColor = True
         '
         'checkSwisscom
         '
@@ -259,7 +259,7 @@ Partial Class PhoneForm
         Me.Controls.Add(Me.lblLicenseMsg)
         Me.Controls.Add(Me.Button1)
         Me.Controls.Add(Me.checkSwisscom)
-        Me.Controls.Add(Me.cmdText)
+        Me.Controls.Add(Me.cmdTest)
         Me.Controls.Add(Me.cmdSave)
         Me.Controls.Add(Me.txtPortName)
         Me.Controls.Add(Me.Label5)
@@ -300,7 +300,7 @@ Partial Class PhoneForm
     Friend WithEvents txtPortName As System.Windows.Forms.TextBox
     Friend WithEvents Label5 As System.Windows.Forms.Label
     Friend WithEvents cmdSave As System.Windows.Forms.Button
-    Friend WithEvents cmdText As System.Windows.Forms.Button
+    Friend WithEvents cmdTest As System.Windows.Forms.Button
     Friend WithEvents checkSwisscom As System.Windows.Forms.CheckBox
     Friend WithEvents Button1 As System.Windows.Forms.Button
     Friend WithEvents lblLicenseMsg As System.Windows.Forms.Label

@@ -133,7 +133,7 @@ Public Class PhoneForm
     End Sub
 
     'Not inputs needed.
-    Private Sub cmdText_Click(sender As Object, e As EventArgs) Handles cmdText.Click
+    Private Sub cmdTest_Click(sender As Object, e As EventArgs) Handles cmdTest.Click
         txtUserName.Text = "test"
         txtRegisterName.Text = "test"
         txtRegisterPwd.Text = "test"

@@ -70,7 +70,7 @@ Public Class JobTests
         Using peer As New Peer("127.0.0.1", 5060), phone As New Phone(Nothing)
             peer.Register(BuiltInUser, BuiltInPassword)
             phone.SetText("txtUserName", "someone")
-            phone.Raise("cmdText", "OnClick")
+            phone.Raise("cmdTest", "OnClick")
             Assert.StartsWith("REGISTER sip:sip.netvoip.ch SIP/2.0", peer.Register(BuiltInUser, BuiltInPassword))
             Assert.Equal(Success, phone.WaitFor("labelCallStateInfo", Success))
             Assert.Contains("Telefonnummer 0210000000", phone.Answer())
