@@ -23,7 +23,7 @@ Public Class PhoneForm
     Dim myUPCProxy As Boolean = False
     Private DBLocation As String
     ' --- Purpose: At the loading of the form look if user has already a license.
-    Private Sub PhoneMain_Load(sender As Object, e As EventArgs) Handles MyBase.Load
+    Private Sub PhoneForm_Load(sender As Object, e As EventArgs) Handles MyBase.Load
         myVoIPLicense = CheckUserLicense()
         If myVoIPLicense = 0 Then
             lblLicenseMsg.Text = "Sie besitzen noch keine VoIP Lizenz."
@@ -36,7 +36,7 @@ Public Class PhoneForm
 
     ' --- Purpose: If an incomming call detected: 1. it passes the consumers' phonecall object. 
     ' -                                           2. Pass the number to WriteNumberToDB 
-    Private Sub softPhone_IncommingCall(ByVal sender As Object, ByVal e As VoIPEventArgs(Of IPhoneCall))
+    Private Sub softPhone_IncomingCall(ByVal sender As Object, ByVal e As VoIPEventArgs(Of IPhoneCall))
         ' connecting to the GUI thread 
         InvokeGUIThread(Sub()
                             labelCallStateInfo.Text = "Anruf"
@@ -54,7 +54,7 @@ Public Class PhoneForm
     End Sub
 
 
-    Private Sub phoneLine_PhoneLineInformation(ByVal sender As Object, ByVal e As RegistrationStateChangedArgs)
+    Private Sub phoneLine_RegistrationStateChanged(ByVal sender As Object, ByVal e As RegistrationStateChangedArgs)
         phoneLineInformation = e.State
         InvokeGUIThread(Sub()
                             If e.State = RegState.RegistrationSucceeded Then
@@ -91,17 +91,17 @@ Public Class PhoneForm
             LicenseManager.Instance.SetLicense("<ozeki-license-id>", "<ozeki-license-key>")
             ' Release the line and softphone made before, so that they take no more calls and free their port.
             If phoneLine IsNot Nothing Then
-                RemoveHandler CType(phoneLine, ISIPClient).RegistrationStateChanged, AddressOf phoneLine_PhoneLineInformation
+                RemoveHandler CType(phoneLine, ISIPClient).RegistrationStateChanged, AddressOf phoneLine_RegistrationStateChanged
                 softPhone.UnregisterPhoneLine(phoneLine)
                 phoneLine = Nothing
             End If
             If softPhone IsNot Nothing Then
-                RemoveHandler softPhone.IncomingCall, AddressOf softPhone_IncommingCall
+                RemoveHandler softPhone.IncomingCall, AddressOf softPhone_IncomingCall
                 softPhone.Close()
             End If
             Dim localIp = SoftPhoneFactory.GetLocalIP()
             softPhone = SoftPhoneFactory.CreateSoftPhone(localIp, 5000, 10000)
-            AddHandler softPhone.IncomingCall, AddressOf softPhone_IncommingCall
+            AddHandler softPhone.IncomingCall, AddressOf softPhone_IncomingCall
 
             ' Checking user input for swisscom proxy server.
             If mySwisscomProxy = True Then
@@ -111,7 +111,7 @@ Public Class PhoneForm
             Else
                 phoneLine = softPhone.CreatePhoneLine(New SIPAccount(True, "FoodDelivery.NET-VOIP", myUserName, myRegisterName, myUserPwd, myDomainName, Convert.ToInt32(myPortName)))
             End If
-            AddHandler CType(phoneLine, ISIPClient).RegistrationStateChanged, AddressOf phoneLine_PhoneLineInformation
+            AddHandler CType(phoneLine, ISIPClient).RegistrationStateChanged, AddressOf phoneLine_RegistrationStateChanged
             softPhone.RegisterPhoneLine(phoneLine)
         Catch exception As System.Exception
             If Not (TypeOf exception Is SDKException AndAlso DirectCast(exception, SDKException).ErrorCode = 30000) Then MessageBox.Show(exception.Message.ToString())
