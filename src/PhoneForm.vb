@@ -114,7 +114,7 @@ Public Class PhoneForm
             AddHandler CType(phoneLine, ISIPClient).RegistrationStateChanged, AddressOf phoneLine_RegistrationStateChanged
             softPhone.RegisterPhoneLine(phoneLine)
         Catch exception As System.Exception
-            If Not (TypeOf exception Is SDKException AndAlso DirectCast(exception, SDKException).ErrorCode = 30000) Then MessageBox.Show(exception.Message.ToString())
+            If Not (TypeOf exception Is SDKException AndAlso DirectCast(exception, SDKException).ErrorCode = 30000) Then MessageBox.Show(exception.Message)
         End Try
     End Sub
 
@@ -229,8 +229,6 @@ Public Class PhoneForm
             txtRegisterPwd.Text = "test"
             txtDomainName.Text = "test"
             txtPortName.Text = "5060"
-            mySwisscomProxy = False
-            myUPCProxy = False
             myUserName = "0210000000"
             myRegisterName = "0210000000"
             myUserPwd = "<sip-password>"
