@@ -1,10 +1,10 @@
-' One test a job of the program (shared/JOBS.md), through PhoneForm as the program runs it, with the
+' Tests of what the program does, through PhoneForm as the program runs it, with the
 ' licence server's stand-in running and the SIP peer played on loopback by Peer.
 Imports System.IO
 Imports System.Text.RegularExpressions
 Imports Xunit
 
-Public Class JobTests
+Public Class PhoneFormTests
     Private Const Success = "Anmeldung erfolgreich"
     Private Const BuiltInUser = "0210000000", BuiltInPassword = "<sip-password>"
 
@@ -21,14 +21,14 @@ Public Class JobTests
     End Function
 
     <Fact>
-    Public Sub Job1_LicenceServerRefusesAtStart()
+    Public Sub LicenceServerRefusesAtStart()
         Using phone As New Phone(Settings(5999))
             Assert.Equal("Sie besitzen noch keine VoIP Lizenz.", phone.Text("lblLicenseMsg"))
         End Using
     End Sub
 
     <Fact>
-    Public Sub Job2_SavedSettingsRegisterAtStart()
+    Public Sub SavedSettingsRegisterAtStart()
         Using peer As New Peer("127.0.0.1", 5070), phone As New Phone(Settings(5070))
             Assert.StartsWith("REGISTER sip:127.0.0.1 SIP/2.0", peer.Register("0441112233", "secret"))
             Assert.Equal("0441112233", phone.Text("txtUserName"))
@@ -38,7 +38,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub Job2_UnreadableSettingsFallBackToTheTestAccount_WhichCanBeSavedAgain()
+    Public Sub UnreadableSettingsFallBackToTheTestAccount_WhichCanBeSavedAgain()
         Using peer As New Peer("127.0.0.1", 5060), phone As New Phone({"""test"""})
             Assert.Contains("<sip:" & BuiltInUser & "@sip.netvoip.ch>", peer.Register(BuiltInUser, BuiltInPassword))
             Assert.Equal("test", phone.Text("txtDomainName"))
@@ -49,7 +49,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub Job3_SaveWritesTheSettingsAndRegistersWithThem_EndingTheOldRegistration()
+    Public Sub SaveWritesTheSettingsAndRegistersWithThem_EndingTheOldRegistration()
         Using peer As New Peer("127.0.0.1", 5071), newPeer As New Peer("127.0.0.1", 5077), phone As New Phone(Settings(5071))
             Dim contact = Function(request As String) Regex.Match(request, "^Contact: .*$", RegexOptions.Multiline).Value
             Dim registered = contact(peer.Register("0441112233", "secret"))
@@ -66,7 +66,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub Job4_TestButtonRegistersTheBuiltInAccount()
+    Public Sub TestButtonRegistersTheBuiltInAccount()
         Using peer As New Peer("127.0.0.1", 5060), phone As New Phone(Nothing)
             peer.Register(BuiltInUser, BuiltInPassword)
             phone.SetText("txtUserName", "someone")
@@ -79,7 +79,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub Job5_RefusedPasswordAndPortThatIsNoNumberShowFailures()
+    Public Sub RefusedPasswordAndPortThatIsNoNumberShowFailures()
         Using peer As New Peer("127.0.0.1", 5072), phone As New Phone(Settings(5072, password:="falsch"))
             peer.Register("0441112233", "secret")
             Assert.Equal("RegistrationFailed", phone.WaitFor("labelCallStateInfo", "RegistrationFailed"))
@@ -90,7 +90,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub Job6_TheCheckedProxyGetsTheRegister_TheTestAccountNone()
+    Public Sub TheCheckedProxyGetsTheRegister_TheTestAccountNone()
         Using swisscom As New Peer("127.0.0.2", 5073), upc As New Peer("127.0.0.3", 5073), builtIn As New Peer("127.0.0.1", 5060),
               phone As New Phone(Settings(5073, swisscom:="#TRUE#"))
             Assert.StartsWith("REGISTER sip:127.0.0.1 SIP/2.0", swisscom.Register("0441112233", "secret"))
@@ -106,7 +106,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub Job7_LicensedCallGoesIntoTheCallList()
+    Public Sub LicensedCallGoesIntoTheCallList()
         Using peer As New Peer("127.0.0.1", 5074), phone As New Phone(Settings(5074))
             peer.Register("0441112233", "secret")
             LicenceTest(phone, "Valletor_01")
@@ -122,7 +122,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub Job8_CallerHangingUpCompletesTheCall_WhichWithoutLicenceIsNotWritten()
+    Public Sub CallerHangingUpCompletesTheCall_WhichWithoutLicenceIsNotWritten()
         Using peer As New Peer("127.0.0.1", 5075), phone As New Phone(Settings(5075))
             peer.Register("0441112233", "secret")
             peer.Invite("+41441234567")
@@ -137,7 +137,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub Job9_LicenceTestTurnsTheLicenceOnForItsCodeOnly()
+    Public Sub LicenceTestTurnsTheLicenceOnForItsCodeOnly()
         Using phone As New Phone(Settings(5999))
             Assert.Equal("Sie besitzen noch keine VoIP Lizenz.", LicenceTest(phone, "Valletor_02"))
             Assert.Equal("Ihre VoIP Lizenz ist aktiv.", LicenceTest(phone, "Valletor_01"))
@@ -145,7 +145,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub Job10_DbWriteTestWritesItsRow()
+    Public Sub DbWriteTestWritesItsRow()
         Using phone As New Phone(Settings(5999))
             phone.Raise("Button1", "OnClick")
             Assert.Equal("0440000000", phone.CallList().Single()(0))
